@@ -299,13 +299,13 @@ Public Class TelekinesisPowers
 
         If e.Key = hkThrowFloatThings And GTA.Game.isKeyPressed(keyAim) Then
             vehAlvoThrow = targetedVehicle(2, 200, DistTargetVehicle, True)
-            If Exists(vehAlvoThrow) AndAlso (Not vehAlvoThrow.isOnScreen Or vehAlvoThrow.Metadata.float) Then
+            If Exists(vehAlvoThrow) AndAlso (vehAlvoThrow.isOnScreen And Not vehAlvoThrow.Metadata.float) Then
             Else
                 vehAlvoThrow = Nothing
             End If
 
             pedAlvoThrow = targetedPed(2, 100, DistTargetPed, False, 0)
-            If Exists(pedAlvoThrow) AndAlso (Not pedAlvoThrow.isOnScreen Or pedAlvoThrow.Metadata.float) Then
+            If Exists(pedAlvoThrow) AndAlso (pedAlvoThrow.isOnScreen And Not pedAlvoThrow.Metadata.float) Then
             Else
                 pedAlvoThrow = Nothing
             End If
@@ -1165,9 +1165,9 @@ Public Class TelekinesisPowers
 
                     myFreeVeh.CanBeDamaged = True
                 End If
-
-                Return True
             End If
+
+            Return True
         Else
             Return False
         End If
