@@ -29,4 +29,14 @@ Public Class LoadAndSwitchTests
         Assert.Contains("[1000] drawn:", output)
         Assert.Equal(1, Regex.Matches(output, "drawn:").Count)
     End Sub
+
+    <Fact>
+    Public Sub TabSwitchesTheFloatModeAndSavesIt()
+        Dim output = Run("down Tab" & vbLf & "wait 100")
+        Assert.Contains("[0] message: FloatThings dont follow player...", output)
+        Assert.Contains("FloatThings_follow_player=0", File.ReadAllLines(SettingsPath))
+        output = Run("down Tab" & vbLf & "wait 100", File.ReadAllText(SettingsPath))
+        Assert.Contains("[0] message: FloatThings will follow player...", output)
+        Assert.Contains("FloatThings_follow_player=1", File.ReadAllLines(SettingsPath))
+    End Sub
 End Class
