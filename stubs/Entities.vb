@@ -96,6 +96,15 @@ Namespace GTA
             End Get
         End Property
 
+        ''' <summary>Two things are the same only when they are one thing; Nothing equals Nothing.</summary>
+        Public Shared Operator =(a As Entity, b As Entity) As Boolean
+            Return a Is b
+        End Operator
+
+        Public Shared Operator <>(a As Entity, b As Entity) As Boolean
+            Return a IsNot b
+        End Operator
+
         ''' <summary>Gravity pulls what does not fly, the air slows it, and the ground holds it.</summary>
         Friend Overridable Sub Move(dt As Single)
             If Frozen Then Return
@@ -255,14 +264,6 @@ Namespace GTA
         Public Sub DropCurrentWeapon()
             Weapons.RemoveAll()
         End Sub
-
-        Public Shared Operator =(a As Ped, b As Ped) As Boolean
-            Return a Is b
-        End Operator
-
-        Public Shared Operator <>(a As Ped, b As Ped) As Boolean
-            Return a IsNot b
-        End Operator
     End Class
 
     ''' <summary>The stand-in's peds carry no weapons, so there is nothing to take away.</summary>
@@ -362,14 +363,6 @@ Namespace GTA
             Dim rolling As New Vector3(Vel.X, Vel.Y, 0)
             If rolling.Length > 1 Then Heading = rolling.Unit()
         End Sub
-
-        Public Shared Operator =(a As Vehicle, b As Vehicle) As Boolean
-            Return a Is b
-        End Operator
-
-        Public Shared Operator <>(a As Vehicle, b As Vehicle) As Boolean
-            Return a IsNot b
-        End Operator
     End Class
 
     Public Class [Object]

@@ -13,7 +13,7 @@ Public Module Host
     Private scriptFile As String
     Private input As TextReader
     Private inputAt As Integer
-    Private ended, stopping, busy As Boolean
+    Private ended, busy As Boolean
     Private drawn As String
 
     ''' <summary>Thrown out of a script's Wait once the input has ended, to end the run.</summary>
@@ -42,7 +42,6 @@ Public Module Host
         input = reader
         inputAt = 0
         ended = False
-        stopping = False
         busy = False
         drawn = ""
         Do
@@ -97,7 +96,6 @@ Public Module Host
         Do
             ReadDueInput()
             If ended Then
-                stopping = True
                 World.Out = TextWriter.Null
                 Throw New InputEnded()
             End If

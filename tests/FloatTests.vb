@@ -70,27 +70,19 @@ show", "[General]" & vbLf & "Max_floating_peds=2")
     End Sub
 
     <Fact>
-    Public Sub D3ThrowsTheFloatingThingsAtTheTargetedCar()
-        Dim output = Run(Scene & "car target -30 30 10
+    Public Sub D3ThrowsTheFloatingThingsAtTheTargetedCarOrPed()
+        For Each target In {"car", "ped"}
+            Dim output = Run(Scene & target & " target -30 30 10
 look -30 30 10
 down D3
 wait 100
 show")
-        Assert.Contains("[3900] message: Throwing to targeted vehicle", output)
-        Dim bob = Last(output, "ped bob")
-        Assert.True(Vec(bob, 1)(0) < -100 AndAlso Vec(bob, 1)(1) > 0, bob)
-    End Sub
-
-    <Fact>
-    Public Sub D3ThrowsTheFloatingThingsAtTheTargetedPed()
-        Dim output = Run(Scene & "ped target -30 30 10
-look -30 30 10
-down D3
-wait 100
-show")
-        Assert.Contains("[3900] message: Throwing to targeted ped", output)
-        Dim taxi = Last(output, "car taxi")
-        Assert.True(Vec(taxi, 1)(0) < -100, taxi)
+            Assert.Contains("[3900] message: Throwing to targeted " & If(target = "car", "vehicle", "ped"), output)
+            For Each thing In {"ped bob", "car taxi"}
+                Dim velocity = Vec(Last(output, thing), 1)
+                Assert.True(velocity(0) < -100 AndAlso velocity(1) > 0, Last(output, thing))
+            Next
+        Next
     End Sub
 
     <Fact>
