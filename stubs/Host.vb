@@ -7,13 +7,13 @@
 Public Module Host
     Private Const Frame As Integer = 20
 
-    Private scripts As New List(Of Script)()
+    Private ReadOnly scripts As New List(Of Script)()
     Private ReadOnly nextTick As New Dictionary(Of Script, Integer)()
     Private ReadOnly events As New Queue(Of Action(Of Script))()
     Private scriptFile As String
     Private input As TextReader
     Private inputAt As Integer
-    Private ended, busy As Boolean
+    Private ended As Boolean
     Private drawn As String
 
     ''' <summary>Thrown out of a script's Wait once the input has ended, to end the run.</summary>
@@ -42,19 +42,21 @@ Public Module Host
         input = reader
         inputAt = 0
         ended = False
-        busy = False
         drawn = ""
         Do
             ReadDueInput()
             If ended Then Load()
             While events.Count > 0
-                Deliver(events.Dequeue())
+                Dim raise As Action(Of Script) = events.Dequeue()
+                For Each script In scripts
+                    Deliver(script, raise)
+                Next
             End While
             If ended Then Exit Do
             For Each script In scripts
                 If World.Time >= nextTick(script) Then
                     nextTick(script) = World.Time + script.Interval
-                    Deliver(Sub(s) If s Is script Then s.RaiseTick())
+                    Deliver(script, Sub(s) s.RaiseTick())
                 End If
             Next
             Draw()
@@ -75,19 +77,14 @@ Public Module Host
         Next
     End Sub
 
-    ''' <summary>Raises an event in each script; the script is busy until its handler returns.</summary>
-    Private Sub Deliver(raise As Action(Of Script))
-        For Each script In scripts
-            busy = True
-            Try
-                raise(script)
-            Catch ex As InputEnded
-            Catch ex As Exception
-                World.Report("error in " & script.GetType().Name & ": " & ex.ToString())
-            Finally
-                busy = False
-            End Try
-        Next
+    ''' <summary>Raises an event in the script; until its handler returns, no other event does.</summary>
+    Private Sub Deliver(script As Script, raise As Action(Of Script))
+        Try
+            raise(script)
+        Catch ex As InputEnded
+        Catch ex As Exception
+            World.Report("error in " & script.GetType().Name & ": " & ex.ToString())
+        End Try
     End Sub
 
     ''' <summary>Script.Wait: game time passes and the input goes on, but no event reaches the script.</summary>
@@ -105,7 +102,6 @@ Public Module Host
     End Sub
 
     Private Sub Draw()
-        If busy Then Return
         Dim texts As New List(Of String)()
         For Each script In scripts
             Dim e As New GraphicsEventArgs()

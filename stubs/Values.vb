@@ -133,12 +133,9 @@ Namespace GTA
         Public Property Position As Vector3
     End Class
 
-    ''' <summary>An animation dictionary, named as in the game's files.</summary>
+    ''' <summary>An animation dictionary; nothing is drawn here, so animations only take its name.</summary>
     Public Class AnimationSet
-        Friend ReadOnly Name As String
-
         Public Sub New(name As String)
-            Me.Name = name
         End Sub
     End Class
 
@@ -148,19 +145,12 @@ Namespace GTA
 
     Public Enum VehicleSeat
         Driver = -1
-        RightFront = 0
-        LeftRear = 1
-        RightRear = 2
     End Enum
 
     ''' <summary>The game's ped types, numbered as its natives number them.</summary>
     Public Enum PedType
         Player1 = 0
-        Player2 = 1
-        PlayerNetwork = 2
         CivMale = 4
-        CivFemale = 5
-        Cop = 6
     End Enum
 
     ''' <summary>Which surface a ground search takes; the stand-in's ground is one flat plane.</summary>
@@ -170,8 +160,6 @@ Namespace GTA
 
     Public Enum GameEpisode
         GTAIV = 0
-        TLAD = 1
-        TBOGT = 2
     End Enum
 
 End Namespace
