@@ -4,16 +4,17 @@ player 0 0 10
 ped bob 0 25 10
 look 0 25 10
 "
+    Const PressD1 As String = "down RButton
+wait 100
+down D1
+up D1
+"
 
     <Fact>
     Public Sub D1AtAPedThrowsTheNearestCarAtIt()
         Dim output = Run(Scene & "car taxi 10 30 10
 car far 0 60 10
-down RButton
-wait 100
-down D1
-up D1
-wait 1400
+" & PressD1 & "wait 1400
 show")
         Assert.Contains("[100] message: Your ride", output)
         Assert.Contains("[100] explosion at (10.0, 30.0, 10.0)", output)
@@ -26,11 +27,7 @@ show")
     <Fact>
     Public Sub D1AtAPedWithNoCarNearDropsAFlamingObjectAndThrowsNothingElse()
         Dim output = Run(Scene & "car far 0 90 10
-down RButton
-wait 100
-down D1
-up D1
-wait 3000
+" & PressD1 & "wait 3000
 show")
         Assert.Contains("[100] message: Your ride", output)
         Assert.Contains("fire at (0.0, 25.0, 39.8)", output)
@@ -46,11 +43,7 @@ show")
 car taxi 0 40 10
 ped joe driver taxi
 look 0 40 10
-down RButton
-wait 100
-down D1
-up D1
-wait 1500
+" & PressD1 & "wait 1500
 show")
         Assert.Contains("[100] message: Rise and burn", output)
         Assert.Equal(2, Regex.Matches(output, "explosion at").Count)
@@ -66,11 +59,7 @@ show")
 player 0 0 10
 heli h1 0 80 40
 look 0 80 40
-down RButton
-wait 100
-down D1
-up D1
-wait 1000
+" & PressD1 & "wait 1000
 show"
         Dim output = Run(Heli.Replace("player 0 0 10", "player 0 0 10" & vbLf & "car c1 20 -10 10"))
         Assert.Contains("[100] message: Heli down?", output)
