@@ -963,6 +963,8 @@ Public Class TelekinesisPowers
             End If
 
         Catch ex As Exception
+            Player.Character.isRagdoll = False
+            Player.Character.Invincible = False
             msg("D'OH, an error occurred...", 3000)
         End Try
     End Sub
@@ -1029,6 +1031,10 @@ Public Class TelekinesisPowers
                         Script.Wait(5)
                     End While
                     World.ExtinguishFire(oFakeObj.Position, 100)
+                End If
+
+                If Exists(oFakeObj) Then
+                    oFakeObj.NoLongerNeeded()
                 End If
 
             Else
